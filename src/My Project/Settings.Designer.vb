@@ -1,0 +1,36 @@
+Namespace My
+
+    <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Partial Friend NotInheritable Class MySettings
+        Inherits Global.System.Configuration.ApplicationSettingsBase
+
+        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()), MySettings)
+
+        Public Shared ReadOnly Property [Default]() As MySettings
+            Get
+                Return defaultInstance
+            End Get
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("")> _
+        Public Property cbbToolStripCOMport() As String
+            Get
+                Return CType(Me("cbbToolStripCOMport"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("cbbToolStripCOMport") = value
+            End Set
+        End Property
+    End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.STMprogrammableSweepEditor.My.MySettings
+            Get
+                Return Global.STMprogrammableSweepEditor.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
