@@ -1,0 +1,145 @@
+Imports System.IO
+
+''' <summary>The jobs that talk to the sweep controller, against its stand-in on a pty, and About.</summary>
+Public Class ControllerJobTests
+
+    Private Shared Function Info(ByVal form As FormUI) As String
+        Return CType(Member(form, "lblInfoMessage"), Control).Text
+    End Function
+
+    Private Shared Sub Choose(ByVal form As FormUI, ByVal list As String, ByVal index As Integer)
+        CType(Member(form, list), ToolStripComboBox).SelectedIndex = index
+    End Sub
+
+    Private Shared Function Region(ByVal memory() As Byte, ByVal start As Integer, ByVal length As Integer) As Byte()
+        Return memory.Skip(start).Take(length).ToArray()
+    End Function
+
+    Private Shared Function Triangle(ByVal sweep As Sweep) As FormUI
+        Dim form As FormUI = sweep.Connect()
+        CType(Member(form, "txtbShapeName"), TextBox).Text = "Tri"
+        CType(Member(form, "RBdwell"), RadioButton).Checked = True
+        For Each point In {New Drawing.Point(50, 20), New Drawing.Point(-30, 40), New Drawing.Point(0, -100)}
+            CType(Member(form, "btnAddStepAfter"), Button).PerformClick()
+            CType(Member(form, "nudX"), NumericUpDown).Value = point.X
+            CType(Member(form, "nudY"), NumericUpDown).Value = point.Y
+        Next
+        Return form
+    End Function
+
+    <Fact>
+    Public Sub ConnectOpensTheChosenPort()
+        Using sweep As New Sweep(), form As FormUI = sweep.Connect()
+            Assert.Equal(Sweep.Port & " ready.", CType(Member(form, "lblComMessage"), Control).Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DownloadThenUploadShapeMovesASlotBothWays()
+        Using sweep As New Sweep(), form As FormUI = Triangle(sweep)
+            Choose(form, "cbbDownloadShape", 2)
+            RunTransfer(form, "DownloadShapeToSweepOk", "DownloadShape")
+            Assert.Equal("Complete.", Info(form))
+            Dim eeprom() As Byte = sweep.Controller.Eeprom
+            Assert.Equal({&H54, &H72, &H69, &HFF}, Region(eeprom, &H8000 + 2 * 128, 4))
+            Assert.Equal({0, 3, 0, 1, 0, 0, 0, 0, 0, 50, 0, 20, &HFF, &HE2, 0, 40, 0, 0, &HFF, &H9C},
+                         Region(eeprom, &H10000 + 2 * 2048, 20))
+
+            CType(Member(form, "btnClearShape"), Button).PerformClick()
+            CType(Member(form, "RBvelocity"), RadioButton).Checked = True
+            Choose(form, "cbbUploadShape", 2)
+            RunTransfer(form, "UploadShapeFromSweepOk", "UploadShape")
+            Assert.Equal("Complete.", Info(form))
+            Assert.Equal("Tri", CType(Member(form, "txtbShapeName"), TextBox).Text)
+            Assert.Equal("50,20 -30,40 0,-100", Points(form))
+            Assert.True(CType(Member(form, "RBdwell"), RadioButton).Checked)
+
+            Choose(form, "cbbUploadShape", 5)
+            RunTransfer(form, "UploadShapeFromSweepOk", "UploadShape")
+            Assert.Equal("No points", Info(form))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FullBackupIsReadBackByLoadShapeAndByEveryRestore()
+        Dim backup As String = TempFile(".backup")
+        Dim original() As Byte
+        Using sweep As New Sweep(), form As FormUI = Triangle(sweep)
+            For address = &HC To &H1FFFF
+                sweep.Controller.Eeprom(address) = CByte(address Mod 251)
+            Next
+            Choose(form, "cbbDownloadShape", 4)
+            RunTransfer(form, "DownloadShapeToSweepOk", "DownloadShape")
+            original = CType(sweep.Controller.Eeprom.Clone(), Byte())
+            ChooseFile(form, "sfdBackupFileName", backup, Sub() RunTransfer(form, "FullBackupToolStripMenuItem", "Backup"))
+            Assert.Equal("Full backup complete.", Info(form))
+
+            CType(Member(form, "btnClearShape"), Button).PerformClick()
+            Choose(form, "cbbLoadShape", 4)
+            ChooseFile(form, "ofdShapeFileName", backup, Sub() CType(Member(form, "LoadShapeFromFileOk"), ToolStripItem).PerformClick())
+            Assert.Equal("Tri", CType(Member(form, "txtbShapeName"), TextBox).Text)
+            Assert.Equal("50,20 -30,40 0,-100", Points(form))
+        End Using
+
+        ' Each restore into an erased controller: the regions it restores hold the backup's bytes, the rest stays erased.
+        Dim restores = {
+            ({"FullRestoreToolStripMenuItem", "RestoreFull", "", "Full restore complete."}, {&HC, &H74, &H4000, &H2000, &H9000, &H1000, &H8000, &H1000, &H10000, &H10000}),
+            ({"RestorePatternOk", "RestorePatterns", "cbbRestorePattern:3", "Pattern restore complete."}, {&H4200, &H100, &H9100, &H80}),
+            ({"RestoreShapeOk", "RestoreShapes", "cbbRestoreShape:0", "Shapes restore complete."}, {&H8000, &H1000, &H10000, &H10000})}
+        For Each restore In restores
+            Using sweep As New Sweep(), form As FormUI = sweep.Connect()
+                Dim menu() As String = restore.Item1
+                If menu(2) <> "" Then Choose(form, menu(2).Split(":"c)(0), CInt(menu(2).Split(":"c)(1)))
+                ChooseFile(form, "ofdBackupFileName", backup, Sub() RunTransfer(form, menu(0), menu(1)))
+                Assert.EndsWith(menu(3), Info(form))
+                Dim expected() As Byte = Enumerable.Repeat(CByte(&HFF), original.Length).ToArray()
+                For i = 0 To restore.Item2.Length - 1 Step 2
+                    Array.Copy(original, restore.Item2(i), expected, restore.Item2(i), restore.Item2(i + 1))
+                Next
+                Assert.Equal(expected, sweep.Controller.Eeprom)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub UpdateSweepSoftwareLoadsBothFlashMemoriesAfterTheProductCheck()
+        Dim update As String = TempFile(".hex"), other As String = TempFile(".hex")
+        Dim records() As String = {":0A0000BF3133352D303730312D3F3D", ":01000080007F", ":020000040800F2", ":0401000001020304F1",
+                                   ":01000080017E", ":02000000AABB99", ":00000001FF"}
+        File.WriteAllLines(update, records)
+        records(0) = ":0A0000BF3133352D303630312D3F3E"
+        File.WriteAllLines(other, records)
+        Using sweep As New Sweep(), form As FormUI = sweep.Connect()
+            sweep.Controller.Flash(1)(7) = 7
+            ChooseFile(form, "ofdDownloadFileName", update, Sub() RunTransfer(form, "UpdateSweepSoftware", "Downloader"))
+            Assert.Equal("Complete.", Info(form))
+            Assert.Equal({&H8000100, &H8000101, &H8000102, &H8000103}, sweep.Controller.Flash(0).Keys)
+            Assert.Equal({1, 2, 3, 4}, sweep.Controller.Flash(0).Values.Select(Function(b) CInt(b)))
+            Assert.Equal({0, 1}, sweep.Controller.Flash(1).Keys)
+            Assert.Equal({&HAA, &HBB}, sweep.Controller.Flash(1).Values.Select(Function(b) CInt(b)))
+
+            ChooseFile(form, "ofdDownloadFileName", other, Sub() RunTransfer(form, "UpdateSweepSoftware", "Downloader"))
+            Assert.Equal("Aborted - Product headers not compatible.", Info(form))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EveryControllerJobNeedsAnOpenPort()
+        SavedPort = ""
+        Using form As FormUI = ShowForm()
+            For Each item In {"FullBackupToolStripMenuItem", "FullRestoreToolStripMenuItem", "RestorePatternOk", "RestoreShapeOk",
+                              "UploadShapeFromSweepOk", "DownloadShapeToSweepOk", "UpdateSweepSoftware"}
+                Assert.Equal("COM port to Sweeper not open", MessageOf(Sub() CType(Member(form, item), ToolStripItem).PerformClick()))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsTheNameAndVersion()
+        Using form As FormUI = ShowForm()
+            Dim text As String = MessageOf(Sub() CType(Member(form, "AboutToolStripMenuItem"), ToolStripItem).PerformClick())
+            Assert.StartsWith("STM Programmable Sweep Editor" & vbCrLf & "Version: " & GetType(FormUI).Assembly.GetName().Version.ToString(), text)
+        End Using
+    End Sub
+
+End Class
