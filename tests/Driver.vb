@@ -142,7 +142,7 @@ Public Class Sweep
         Dim serve As New Thread(Sub()
                                     Try
                                         Controller.Serve(device)
-                                    Catch ex As IOException
+                                    Catch ex As Exception
                                     End Try
                                 End Sub)
         serve.IsBackground = True
@@ -161,6 +161,8 @@ Public Class Sweep
     Public Sub Dispose() Implements IDisposable.Dispose
         socat.Kill()
         socat.WaitForExit()
+        File.Delete(Port)
+        File.Delete(device)
     End Sub
 
 End Class
