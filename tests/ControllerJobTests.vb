@@ -15,18 +15,6 @@ Public Class ControllerJobTests
         Return memory.Skip(start).Take(length).ToArray()
     End Function
 
-    Private Shared Function Triangle(ByVal sweep As Sweep) As FormUI
-        Dim form As FormUI = sweep.Connect()
-        CType(Member(form, "txtbShapeName"), TextBox).Text = "Tri"
-        CType(Member(form, "RBdwell"), RadioButton).Checked = True
-        For Each point In {New Drawing.Point(50, 20), New Drawing.Point(-30, 40), New Drawing.Point(0, -100)}
-            CType(Member(form, "btnAddStepAfter"), Button).PerformClick()
-            CType(Member(form, "nudX"), NumericUpDown).Value = point.X
-            CType(Member(form, "nudY"), NumericUpDown).Value = point.Y
-        Next
-        Return form
-    End Function
-
     <Fact>
     Public Sub ConnectOpensTheChosenPort()
         Using sweep As New Sweep(), form As FormUI = sweep.Connect()
@@ -36,7 +24,7 @@ Public Class ControllerJobTests
 
     <Fact>
     Public Sub DownloadThenUploadShapeMovesASlotBothWays()
-        Using sweep As New Sweep(), form As FormUI = Triangle(sweep)
+        Using sweep As New Sweep(), form As FormUI = Triangle(sweep.Connect(), True)
             Choose(form, "cbbDownloadShape", 2)
             RunTransfer(form, "DownloadShapeToSweepOk", "DownloadShape")
             Assert.Equal("Complete.", Info(form))
@@ -64,7 +52,7 @@ Public Class ControllerJobTests
     Public Sub FullBackupIsReadBackByLoadShapeAndByEveryRestore()
         Dim backup As String = TempFile(".backup")
         Dim original() As Byte
-        Using sweep As New Sweep(), form As FormUI = Triangle(sweep)
+        Using sweep As New Sweep(), form As FormUI = Triangle(sweep.Connect(), True)
             For address = &HC To &H1FFFF
                 sweep.Controller.Eeprom(address) = CByte(address Mod 251)
             Next
@@ -81,24 +69,30 @@ Public Class ControllerJobTests
             Assert.Equal("50,20 -30,40 0,-100", Points(form))
         End Using
 
-        ' Each restore into an erased controller: the regions it restores hold the backup's bytes, the rest stays erased.
-        Dim restores = {
-            ({"FullRestoreToolStripMenuItem", "RestoreFull", "", "Full restore complete."}, {&HC, &H74, &H4000, &H2000, &H9000, &H1000, &H8000, &H1000, &H10000, &H10000}),
-            ({"RestorePatternOk", "RestorePatterns", "cbbRestorePattern:3", "Pattern restore complete."}, {&H4200, &H100, &H9100, &H80}),
-            ({"RestoreShapeOk", "RestoreShapes", "cbbRestoreShape:0", "Shapes restore complete."}, {&H8000, &H1000, &H10000, &H10000})}
-        For Each restore In restores
-            Using sweep As New Sweep(), form As FormUI = sweep.Connect()
-                Dim menu() As String = restore.Item1
-                If menu(2) <> "" Then Choose(form, menu(2).Split(":"c)(0), CInt(menu(2).Split(":"c)(1)))
-                ChooseFile(form, "ofdBackupFileName", backup, Sub() RunTransfer(form, menu(0), menu(1)))
-                Assert.EndsWith(menu(3), Info(form))
-                Dim expected() As Byte = Enumerable.Repeat(CByte(&HFF), original.Length).ToArray()
-                For i = 0 To restore.Item2.Length - 1 Step 2
-                    Array.Copy(original, restore.Item2(i), expected, restore.Item2(i), restore.Item2(i + 1))
-                Next
-                Assert.Equal(expected, sweep.Controller.Eeprom)
-            End Using
-        Next
+        RestoreInto(backup, original, "FullRestoreToolStripMenuItem", "RestoreFull", "cbbRestorePattern", 0, "Full restore complete.",
+                    {&HC, &H74, &H4000, &H2000, &H9000, &H1000, &H8000, &H1000, &H10000, &H10000})
+        RestoreInto(backup, original, "RestorePatternOk", "RestorePatterns", "cbbRestorePattern", 3, "Pattern restore complete.",
+                    {&H4200, &H100, &H9100, &H80})
+        RestoreInto(backup, original, "RestoreShapeOk", "RestoreShapes", "cbbRestoreShape", 0, "Shapes restore complete.",
+                    {&H8000, &H1000, &H10000, &H10000})
+    End Sub
+
+    ''' <summary>
+    ''' Restores the backup into an erased controller from a menu item, with list set to index: the
+    ''' regions (start, length pairs) hold the backup's bytes afterwards, and the rest stays erased.
+    ''' </summary>
+    Private Shared Sub RestoreInto(ByVal backup As String, ByVal original() As Byte, ByVal item As String, ByVal thread As String,
+                                   ByVal list As String, ByVal index As Integer, ByVal message As String, ByVal regions() As Integer)
+        Using sweep As New Sweep(), form As FormUI = sweep.Connect()
+            Choose(form, list, index)
+            ChooseFile(form, "ofdBackupFileName", backup, Sub() RunTransfer(form, item, thread))
+            Assert.EndsWith(message, Info(form))
+            Dim expected() As Byte = Enumerable.Repeat(CByte(&HFF), original.Length).ToArray()
+            For i = 0 To regions.Length - 1 Step 2
+                Array.Copy(original, regions(i), expected, regions(i), regions(i + 1))
+            Next
+            Assert.Equal(expected, sweep.Controller.Eeprom)
+        End Using
     End Sub
 
     <Fact>

@@ -57,6 +57,25 @@ Public Module Driver
         Return GetType(FormUI).Assembly.GetType("STMprogrammableSweepEditor.My.MySettings").GetProperty("Default").GetValue(Nothing)
     End Function
 
+    ''' <summary>Moves the mouse to pocket coordinates x, y and clicks there unless button is None.</summary>
+    Public Sub MoveAndClick(ByVal form As FormUI, ByVal x As Integer, ByVal y As Integer, ByVal button As MouseButtons)
+        Dim pocket As Control = Member(form, "lblPocketScreen")
+        Raise(pocket, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 201 + x, 201 - y, 0))
+        If button <> MouseButtons.None Then Raise(pocket, "OnMouseClick", New MouseEventArgs(button, 1, 201 + x, 201 - y, 0))
+    End Sub
+
+    ''' <summary>Draws 50,20 -30,40 0,-100 with left clicks; named, it also names the shape "Tri" with Constant Dwell.</summary>
+    Public Function Triangle(ByVal form As FormUI, Optional ByVal named As Boolean = False) As FormUI
+        MoveAndClick(form, 50, 20, MouseButtons.Left)
+        MoveAndClick(form, -30, 40, MouseButtons.Left)
+        MoveAndClick(form, 0, -100, MouseButtons.Left)
+        If named Then
+            CType(Member(form, "txtbShapeName"), TextBox).Text = "Tri"
+            CType(Member(form, "RBdwell"), RadioButton).Checked = True
+        End If
+        Return form
+    End Function
+
     Public Function ShowForm() As FormUI
         Dim form As New FormUI()
         form.Show()

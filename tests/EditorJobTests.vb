@@ -8,20 +8,6 @@ Public Class EditorJobTests
         Return CType(Member(form, control), Control).Text
     End Function
 
-    Private Shared Sub MoveAndClick(ByVal form As FormUI, ByVal x As Integer, ByVal y As Integer, ByVal button As MouseButtons)
-        Dim pocket As Control = Member(form, "lblPocketScreen")
-        Raise(pocket, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 201 + x, 201 - y, 0))
-        If button <> MouseButtons.None Then Raise(pocket, "OnMouseClick", New MouseEventArgs(button, 1, 201 + x, 201 - y, 0))
-    End Sub
-
-    Private Shared Function Triangle() As FormUI
-        Dim form As FormUI = ShowForm()
-        MoveAndClick(form, 50, 20, MouseButtons.Left)
-        MoveAndClick(form, -30, 40, MouseButtons.Left)
-        MoveAndClick(form, 0, -100, MouseButtons.Left)
-        Return form
-    End Function
-
     Private Shared Sub SetStep(ByVal form As FormUI, ByVal value As Integer)
         CType(Member(form, "nudStep"), NumericUpDown).Value = value
     End Sub
@@ -70,7 +56,7 @@ Public Class EditorJobTests
 
     <Fact>
     Public Sub StepBoxAndUpDownKeysSelectPointsAndWrap()
-        Using form As FormUI = Triangle()
+        Using form As FormUI = Triangle(ShowForm())
             SetStep(form, 2)
             Assert.Equal("-30 40", Text(form, "nudX") & " " & Text(form, "nudY"))
             form.ActiveControl = Member(form, "nudStep")
@@ -85,7 +71,7 @@ Public Class EditorJobTests
 
     <Fact>
     Public Sub LatAndLongEditTheCurrentStep()
-        Using form As FormUI = Triangle()
+        Using form As FormUI = Triangle(ShowForm())
             SetStep(form, 2)
             CType(Member(form, "nudX"), NumericUpDown).Value = 123
             CType(Member(form, "nudY"), NumericUpDown).Value = -45
@@ -95,7 +81,7 @@ Public Class EditorJobTests
 
     <Fact>
     Public Sub AddStepAfterDeleteStepAndClearShape()
-        Using form As FormUI = Triangle()
+        Using form As FormUI = Triangle(ShowForm())
             SetStep(form, 1)
             CType(Member(form, "btnAddStepAfter"), Button).PerformClick()
             Assert.Equal("50,20 50,20 -30,40 0,-100", Points(form))
@@ -122,9 +108,7 @@ Public Class EditorJobTests
         Using form As FormUI = ShowForm()
             Assert.Equal("No Shape present", MessageOf(Sub() CType(Member(form, "SaveShapeToDiskToolStripMenuItem"), ToolStripItem).PerformClick()))
         End Using
-        Using form As FormUI = Triangle()
-            CType(Member(form, "txtbShapeName"), TextBox).Text = "Tri"
-            CType(Member(form, "RBdwell"), RadioButton).Checked = True
+        Using form As FormUI = Triangle(ShowForm(), True)
             Dim shape As String = TempFile(".shape"), csv As String = TempFile(".csv")
             Save(form, shape)
             Save(form, csv)
@@ -146,9 +130,7 @@ Public Class EditorJobTests
     Public Sub LoadShapeReadsShapeAndCsvFilesBackAndAbortsOnBadOnes()
         For Each extension In {".shape", ".csv"}
             Dim path As String = TempFile(extension)
-            Using form As FormUI = Triangle()
-                CType(Member(form, "txtbShapeName"), TextBox).Text = "Tri"
-                CType(Member(form, "RBdwell"), RadioButton).Checked = True
+            Using form As FormUI = Triangle(ShowForm(), True)
                 Save(form, path)
             End Using
             Using form As FormUI = ShowForm()
