@@ -3022,7 +3022,7 @@ ERROR1: ' clean up
         If keyData = Keys.Up Then
             nudStep.Select()
             newValue = Convert.ToInt32(nudStep.Value) + 1
-            If newValue > g_intPointsMax Then newValue = 1
+            If newValue > g_intPointsMax Then newValue = Math.Min(1, g_intPointsMax)
             g_intPointStep = newValue
             UpdateNudStepValue(g_intPointStep)
             lblPocketScreen.Invalidate()
@@ -3449,6 +3449,7 @@ ERROR1:
         If (g_intPointsMax = -1) Then         ' no points marker
             InfoMessage("No points")
             g_intPointsMax = 0
+            UpdateNudStepMaximum(g_intPointsMax)
             Exit Sub
         End If
 
@@ -3456,6 +3457,7 @@ ERROR1:
             ' there should never be less than zero points !!
             InfoMessage("Invalid number of points")
             g_intPointsMax = 0
+            UpdateNudStepMaximum(g_intPointsMax)
             Exit Sub
         End If
 
@@ -3609,6 +3611,7 @@ ERROR1:
         If (g_intPointsMax = -1) Then             ' no points marker
             InfoMessage("No points")
             g_intPointsMax = 0
+            UpdateNudStepMaximum(g_intPointsMax)
             Exit Sub
         End If
 
@@ -3616,6 +3619,7 @@ ERROR1:
             ' there should never be less than zero points !!
             InfoMessage("Invalid number of points")
             g_intPointsMax = 0
+            UpdateNudStepMaximum(g_intPointsMax)
             Exit Sub
         End If
 

@@ -67,6 +67,11 @@ Public Class EditorJobTests
             Assert.Equal(3, Member(form, "g_intPointStep"))
             Assert.Equal(3D, CType(Member(form, "nudStep"), NumericUpDown).Value)
         End Using
+        Using form As FormUI = ShowForm()
+            form.ActiveControl = Member(form, "nudStep")
+            CallMember(form, "ProcessCmdKey", New Message(), Keys.Up)
+            Assert.Equal(0, Member(form, "g_intPointStep"))
+        End Using
     End Sub
 
     <Fact>
@@ -141,10 +146,16 @@ Public Class EditorJobTests
             End Using
         Next
 
-        Dim badHex As String = TempFile(".shape"), badCsv As String = TempFile(".csv")
+        Dim badHex As String = TempFile(".shape"), badCsv As String = TempFile(".csv"), empty As String = TempFile(".shape")
         File.WriteAllLines(badHex, {":01000080027D", ":020000020000FD"})
         File.WriteAllLines(badCsv, {"""Tri""", "12 34"})
-        Using form As FormUI = ShowForm()
+        File.WriteAllLines(empty, {":01000080027D", ":00000001FF"})
+        Using form As FormUI = Triangle(ShowForm())
+            Load(form, empty)
+            Assert.Equal("No points", Text(form, "lblInfoMessage"))
+            MoveAndClick(form, 10, 10, MouseButtons.Left)
+            Assert.Equal("10,10", Points(form))
+            Assert.Equal(1, Member(form, "g_intPointStep"))
             Load(form, badHex)
             Assert.Equal("Aborted - Invalid HEX record :020000020000FD", Text(form, "lblInfoMessage"))
             Load(form, badCsv)
