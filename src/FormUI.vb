@@ -2865,38 +2865,38 @@ ERROR1: ' clean up
     End Function
 
     ''' <summary>
-    ''' Only the Running state blocks a new transfer. A field that still holds its Unstarted thread,
-    ''' or a finished one, passes.
+    ''' A live thread, running, sleeping or waiting, blocks a new transfer. A field that still holds
+    ''' its Unstarted thread, or a finished one, passes.
     ''' </summary>
     Public Function ThreadsClear() As Boolean
 
         ' checks whether or not it is safe to re-enter a thread
 
-        If Backup.ThreadState = Threading.ThreadState.Running Then
+        If Backup.IsAlive Then
             Return (False)
         End If
 
-        If RestoreFull.ThreadState = Threading.ThreadState.Running Then
+        If RestoreFull.IsAlive Then
             Return (False)
         End If
 
-        If Downloader.ThreadState = Threading.ThreadState.Running Then
+        If Downloader.IsAlive Then
             Return (False)
         End If
 
-        If RestorePatterns.ThreadState = Threading.ThreadState.Running Then
+        If RestorePatterns.IsAlive Then
             Return (False)
         End If
 
-        If RestoreShapes.ThreadState = Threading.ThreadState.Running Then
+        If RestoreShapes.IsAlive Then
             Return (False)
         End If
 
-        If UploadShape.ThreadState = Threading.ThreadState.Running Then
+        If UploadShape.IsAlive Then
             Return (False)
         End If
 
-        If DownloadShape.ThreadState = Threading.ThreadState.Running Then
+        If DownloadShape.IsAlive Then
             Return (False)
         End If
 
@@ -3219,6 +3219,10 @@ ERROR1: ' clean up
         Dim strExtension As Integer
         Dim index As Integer
 
+        If ThreadsClear() = False Then
+            Exit Sub
+        End If
+
         If (g_intPointsMax = 0) Then
             MsgBox("No Shape present", , "")
             Exit Sub
@@ -3355,6 +3359,10 @@ ERROR1:
         Dim intExtension As Integer
         Dim intCharacter, intCount As Integer
         Dim intCR As Integer = 0
+
+        If ThreadsClear() = False Then
+            Exit Sub
+        End If
 
         ' 0-based slot, used only when the file holds the full shapes region.
         g_intShape = cbbLoadShape.SelectedIndex
@@ -3624,7 +3632,7 @@ ERROR1:
         End If
 
         ' ok, collect points
-        UpdateRadioButtons()
+        Me.Invoke(New MethodInvoker(AddressOf UpdateRadioButtons))
         g_intStartAddrs += 8
 
         For i = 0 To g_intPointsMax - 1
@@ -3642,7 +3650,7 @@ ERROR1:
         g_intY = g_intPointsY(g_intPointStep - 1)
         nudXdisplay(g_intX)
         nudYdisplay(g_intY)
-        lblPocketScreen.Invalidate()
+        Me.Invoke(New MethodInvoker(AddressOf lblPocketScreen.Invalidate))
 
 
     End Sub

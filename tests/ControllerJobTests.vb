@@ -36,7 +36,12 @@ Public Class ControllerJobTests
             CType(Member(form, "btnClearShape"), Button).PerformClick()
             CType(Member(form, "RBvelocity"), RadioButton).Checked = True
             Choose(form, "cbbUploadShape", 2)
-            RunTransfer(form, "UploadShapeFromSweepOk", "UploadShape")
+            Control.CheckForIllegalCrossThreadCalls = True
+            Try
+                RunTransfer(form, "UploadShapeFromSweepOk", "UploadShape")
+            Finally
+                Control.CheckForIllegalCrossThreadCalls = False
+            End Try
             Assert.Equal("Complete.", Info(form))
             Assert.Equal("Tri", CType(Member(form, "txtbShapeName"), TextBox).Text)
             Assert.Equal("50,20 -30,40 0,-100", Points(form))
@@ -45,6 +50,7 @@ Public Class ControllerJobTests
             Choose(form, "cbbUploadShape", 5)
             RunTransfer(form, "UploadShapeFromSweepOk", "UploadShape")
             Assert.Equal("No points", Info(form))
+            Assert.Equal(0, Member(form, "g_intPointStep"))
         End Using
     End Sub
 
@@ -59,7 +65,19 @@ Public Class ControllerJobTests
             Choose(form, "cbbDownloadShape", 4)
             RunTransfer(form, "DownloadShapeToSweepOk", "DownloadShape")
             original = CType(sweep.Controller.Eeprom.Clone(), Byte())
-            ChooseFile(form, "sfdBackupFileName", backup, Sub() RunTransfer(form, "FullBackupToolStripMenuItem", "Backup"))
+            ' While the backup waits on the UI thread, no other transfer, save or load may start.
+            Dim shape As String = TempFile(".shape"), empty As String = TempFile(".shape")
+            File.WriteAllLines(empty, {":01000080027D", ":00000001FF"})
+            ChooseFile(form, "sfdBackupFileName", backup, Sub() CType(Member(form, "FullBackupToolStripMenuItem"), ToolStripItem).PerformClick())
+            Threading.Thread.Sleep(300)
+            CType(Member(form, "UploadShapeFromSweepOk"), ToolStripItem).PerformClick()
+            Assert.False(CType(Member(form, "UploadShape"), Threading.Thread).IsAlive)
+            ChooseFile(form, "sfdSaveShapeFileName", shape, Sub() CType(Member(form, "SaveShapeToDiskToolStripMenuItem"), ToolStripItem).PerformClick())
+            ChooseFile(form, "ofdShapeFileName", empty, Sub() CType(Member(form, "LoadShapeFromFileOk"), ToolStripItem).PerformClick())
+            Assert.False(File.Exists(shape))
+            Assert.Equal("50,20 -30,40 0,-100", Points(form))
+            Dim worker As Threading.Thread = Member(form, "Backup")
+            PumpUntil(Function() Not worker.IsAlive)
             Assert.Equal("Full backup complete.", Info(form))
 
             CType(Member(form, "btnClearShape"), Button).PerformClick()
