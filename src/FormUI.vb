@@ -2232,7 +2232,7 @@ ERROR1:
                 Return (False)
             End If
 
-            For index = 0 To out_data_buff(0)
+            For index = 0 To out_data_buff(0) - 1
                 g_eeprom(intAddress + index) = in_data_buff(index)
             Next
 
@@ -2284,7 +2284,7 @@ ERROR1:
                 Return (False)
             End Try
 
-            For index = 0 To out_data_buff(0)
+            For index = 0 To out_data_buff(0) - 1
                 g_eeprom(intAddress + index) = in_data_buff(index)
             Next
             g_intLineCounter += 1
