@@ -3758,10 +3758,10 @@ ERROR1:
     Private Sub AboutToolStripMenuItem_Click(sender As Object, e As System.EventArgs) Handles AboutToolStripMenuItem.Click
         Dim versionString As String
 
-        ' A deployment version exists only for a network-deployed install, so a debugger run shows
-        ' a fixed label instead.
+        ' A deployment version exists only for a network-deployed install, and any other copy shows
+        ' its own version. A debugger run shows a fixed label instead.
         If Not System.Diagnostics.Debugger.IsAttached Then
-            versionString = My.Application.Deployment.CurrentVersion.ToString
+            versionString = If(My.Application.IsNetworkDeployed, My.Application.Deployment.CurrentVersion, My.Application.Info.Version).ToString
         Else
             ' The application is running in Visual Studio.
             versionString = "Debug Mode"

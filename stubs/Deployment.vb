@@ -1,6 +1,6 @@
 ' Stand-in for Mono, compiled into the editor only for non-Windows builds: Mono's Visual Basic runtime
-' has no My.Application.Deployment (ClickOnce). This one gives CurrentVersion as the program's own
-' version, as an installed copy reports its version.
+' has no My.Application.Deployment (ClickOnce), and About does not load without it. Mono's copy is
+' never network deployed, so About shows the program's own version; this one gives the same.
 Namespace My
 
     Partial Friend Class MyApplication
