@@ -72,8 +72,8 @@ Public Class ControllerJobTests
             Threading.Thread.Sleep(300)
             CType(Member(form, "UploadShapeFromSweepOk"), ToolStripItem).PerformClick()
             Assert.False(CType(Member(form, "UploadShape"), Threading.Thread).IsAlive)
-            ChooseFile(form, "sfdSaveShapeFileName", shape, Sub() CType(Member(form, "SaveShapeToDiskToolStripMenuItem"), ToolStripItem).PerformClick())
-            ChooseFile(form, "ofdShapeFileName", empty, Sub() CType(Member(form, "LoadShapeFromFileOk"), ToolStripItem).PerformClick())
+            Save(form, shape)
+            Load(form, empty)
             Assert.False(File.Exists(shape))
             Assert.Equal("50,20 -30,40 0,-100", Points(form))
             Dim worker As Threading.Thread = Member(form, "Backup")
@@ -82,7 +82,7 @@ Public Class ControllerJobTests
 
             CType(Member(form, "btnClearShape"), Button).PerformClick()
             Choose(form, "cbbLoadShape", 4)
-            ChooseFile(form, "ofdShapeFileName", backup, Sub() CType(Member(form, "LoadShapeFromFileOk"), ToolStripItem).PerformClick())
+            Load(form, backup)
             Assert.Equal("Tri", CType(Member(form, "txtbShapeName"), TextBox).Text)
             Assert.Equal("50,20 -30,40 0,-100", Points(form))
         End Using

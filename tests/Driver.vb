@@ -121,6 +121,16 @@ Public Module Driver
                         End Function)
     End Sub
 
+    ''' <summary>Save Shape to File, answering its dialog with path.</summary>
+    Public Sub Save(ByVal form As FormUI, ByVal path As String)
+        ChooseFile(form, "sfdSaveShapeFileName", path, Sub() CType(Member(form, "SaveShapeToDiskToolStripMenuItem"), ToolStripItem).PerformClick())
+    End Sub
+
+    ''' <summary>Load Shape from File with the slot chosen in its list, answering its dialog with path.</summary>
+    Public Sub Load(ByVal form As FormUI, ByVal path As String)
+        ChooseFile(form, "ofdShapeFileName", path, Sub() CType(Member(form, "LoadShapeFromFileOk"), ToolStripItem).PerformClick())
+    End Sub
+
     ''' <summary>Runs act and returns the text of the message box it shows, closing it.</summary>
     Public Function MessageOf(ByVal act As Action) As String
         Dim text As String = Nothing

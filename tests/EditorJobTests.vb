@@ -100,14 +100,6 @@ Public Class EditorJobTests
         End Using
     End Sub
 
-    Private Shared Sub Save(ByVal form As FormUI, ByVal path As String)
-        ChooseFile(form, "sfdSaveShapeFileName", path, Sub() CType(Member(form, "SaveShapeToDiskToolStripMenuItem"), ToolStripItem).PerformClick())
-    End Sub
-
-    Private Shared Sub Load(ByVal form As FormUI, ByVal path As String)
-        ChooseFile(form, "ofdShapeFileName", path, Sub() CType(Member(form, "LoadShapeFromFileOk"), ToolStripItem).PerformClick())
-    End Sub
-
     <Fact>
     Public Sub SaveShapeWritesIntelHexOrCsv()
         Using form As FormUI = ShowForm()
