@@ -981,7 +981,7 @@ Public Class FormUI
         out_record_length = 0
         out_load_offset = 0
         ' Zero-length query. The ACK reply carries the product string as its data.
-        out_record_type = &HBF      ' read product string record
+        out_record_type = recTypes.REC_PRODUCT      ' read product string record
         strLine = BuildOutstring()
 
         '* transmit the product strings (query)
@@ -990,7 +990,7 @@ Public Class FormUI
         End If
 
         '* check for error codes
-        If (in_record_type <> &HC0) Then
+        If (in_record_type <> recTypes.ACK) Then
             InfoMessage("Aborted - Illegal record type.")
             Exit Sub
         End If
@@ -1109,7 +1109,7 @@ Public Class FormUI
                 End Try
 
                 ' Only memory ids 0 to 2 are accepted.
-                If (memoryIndex(nextMemoryIndex) >= 3) Then
+                If (memoryIndex(nextMemoryIndex) >= memTypes.MEM_TOOMANY) Then
                     'invalid memory
                     g_fileReader.Close()
                     g_fileReader.Dispose()
@@ -1181,7 +1181,7 @@ Public Class FormUI
                     GoTo ERROR1
                 End If
 
-                If (in_record_type <> &HC0) Then
+                If (in_record_type <> recTypes.ACK) Then
                     ' check for errors
                     Exit While
                 End If
@@ -1215,9 +1215,9 @@ Public Class FormUI
                 InfoMessage("")                             ' terminate the waiting '.'
 
                 Select Case memoryIndex(nextMemoryIndex)    ' determine the type of memory being erased
-                    Case 0 : InfoMessage("Application code FLASH.")
-                    Case 1 : InfoMessage("LCD bitmap data FLASH.")
-                    Case 2 : InfoMessage("Pattern/Shape data EEPROM.")
+                    Case memTypes.MEM_STM_CODE_FLASH : InfoMessage("Application code FLASH.")
+                    Case memTypes.MEM_STM_BMP_FLASH : InfoMessage("LCD bitmap data FLASH.")
+                    Case memTypes.MEM_EEPROM : InfoMessage("Pattern/Shape data EEPROM.")
                 End Select
 
                 Thread.Sleep(1000)
@@ -1234,7 +1234,7 @@ Public Class FormUI
                     GoTo ERROR1
                 End If
 
-                If (in_record_type <> &HC0) Then
+                If (in_record_type <> recTypes.ACK) Then
                     ' check for errors
                     Exit While
                 End If
@@ -1242,15 +1242,15 @@ Public Class FormUI
                 ' Both flash memories are erased before writing. EEPROM is written over without an
                 ' erase.
                 Select Case memoryIndex(nextMemoryIndex)
-                    Case 0
+                    Case memTypes.MEM_STM_CODE_FLASH
                         InfoMessage("Erasing .")
                         Thread.Sleep(1000)
                         bEraseMem = True
-                    Case 1
+                    Case memTypes.MEM_STM_BMP_FLASH
                         InfoMessage("Erasing .")
                         Thread.Sleep(1000)
                         bEraseMem = True
-                    Case 2
+                    Case memTypes.MEM_EEPROM
                         bEraseMem = False
                 End Select
 
@@ -1291,7 +1291,7 @@ Public Class FormUI
                     End If
 
                     If (in_HexRecord = True) Then
-                        If (in_record_type <> &HFF) Then
+                        If (in_record_type <> recTypes.ACK_NULL) Then
                             Exit While
                         End If
                         ' Consumes the keep-alive so that the next reply is detected.
@@ -1324,7 +1324,7 @@ Public Class FormUI
                 ' the reply to the next record.
                 in_HexRecord = False            ' clear HEX record received semaphore
 
-                If (in_record_type <> &HC0) Then
+                If (in_record_type <> recTypes.ACK) Then
                     Exit While                  ' check for errors
                 End If
                 If (bEraseMem) Then
@@ -1346,7 +1346,7 @@ Public Class FormUI
 
                 ' Every record other than MEMTYPE and EOF reaches here, the product header
                 ' included, and must be answered with ACK.
-                If (in_record_type <> &HC0) Then
+                If (in_record_type <> recTypes.ACK) Then
                     Exit While                  ' check for errors
                 End If
 
@@ -1515,7 +1515,7 @@ ERROR1: ' check if COM port is connected while Program is running.
         out_data_buff(1) = g_intAddrsUSBA And &HFF
         out_record_length = 2
         out_load_offset = 0
-        out_record_type = 2
+        out_record_type = recTypes.REC_EXTD_SEG_ADDRS
         strLine = BuildOutstring()
 
         If (False = SendStrLine(strLine)) Then
@@ -1787,7 +1787,7 @@ ERROR1: ' check if COM port is connected while Program is running.
         out_data_buff(1) = g_intAddrsUSBA And &HFF
         out_record_length = 2
         out_load_offset = 0
-        out_record_type = 2
+        out_record_type = recTypes.REC_EXTD_SEG_ADDRS
         strLine = BuildOutstring()
 
         If (False = SendStrLine(strLine)) Then
@@ -1913,7 +1913,7 @@ ERROR1: ' check if COM port is connected while Program is running.
         out_data_buff(1) = g_intAddrsUSBA And &HFF
         out_record_length = 2
         out_load_offset = 0
-        out_record_type = 2
+        out_record_type = recTypes.REC_EXTD_SEG_ADDRS
         strRecord = BuildOutstring()
 
         Try
@@ -2128,7 +2128,7 @@ ERROR1:
 
             out_record_length = 16 - (intAddress And &HF)
             out_load_offset = intAddress And &HFFFF
-            out_record_type = 0     ' data record
+            out_record_type = recTypes.REC_DATA
 
             For intIndex = 0 To out_record_length - 1
                 out_data_buff(intIndex) = g_eeprom(intAddress + intIndex)
@@ -2175,7 +2175,7 @@ ERROR1:
 
             out_record_length = 16 - (intAddress And &HF)
             out_load_offset = intAddress And &HFFFF
-            out_record_type = 0     ' data record
+            out_record_type = recTypes.REC_DATA
 
             For intIndex = 0 To out_record_length - 1
                 out_data_buff(intIndex) = g_eeprom(intAddress + intIndex)
@@ -2224,7 +2224,7 @@ ERROR1:
             ' that.
             out_record_length = 1
             out_load_offset = intAddress And &HFFFF
-            out_record_type = &H84                  ' read
+            out_record_type = recTypes.REC_READ
 
             strHexRecord = BuildOutstring()
 
@@ -2269,7 +2269,7 @@ ERROR1:
             out_data_buff(0) = 16 - (intAddress And &HF)
             out_record_length = 1
             out_load_offset = intAddress And &HFFFF
-            out_record_type = &H84  ' read
+            out_record_type = recTypes.REC_READ
 
             strHexRecord = BuildOutstring()
 
@@ -2630,7 +2630,7 @@ ERROR1: ' okay, clean up
                 ' SaveShapeToDisk parses.
                 intX = Convert.ToInt32(strLine.Substring(0, intCommaLoc))
                 ' The range matches the pocket radius and the nudX and nudY limits.
-                If (intX < -200 Or intX > 200) Then
+                If (intX < -c_intPocketRadius Or intX > c_intPocketRadius) Then
                     strError = "Invalid Lat value."
                     GoTo ERROR1
                 End If
@@ -2641,7 +2641,7 @@ ERROR1: ' okay, clean up
 
             Try
                 intY = Convert.ToInt32(strLine.Substring(intCommaLoc + 1))
-                If (intY < -200 Or intY > 200) Then
+                If (intY < -c_intPocketRadius Or intY > c_intPocketRadius) Then
                     strError = "Invalid Long value."
                     GoTo ERROR1
                 End If
@@ -3263,7 +3263,7 @@ ERROR1: ' clean up
             out_data_buff(1) = g_intAddrsUSBA And &HFF
             out_record_length = 2
             out_load_offset = 0
-            out_record_type = 2
+            out_record_type = recTypes.REC_EXTD_SEG_ADDRS
             strLine = BuildOutstring()
             Try
                 g_fileWriter.WriteLine(strLine)
@@ -3283,7 +3283,7 @@ ERROR1: ' clean up
             out_data_buff(1) = g_intAddrsUSBA And &HFF
             out_record_length = 2
             out_load_offset = 0
-            out_record_type = 2
+            out_record_type = recTypes.REC_EXTD_SEG_ADDRS
             strLine = BuildOutstring()
             Try
                 g_fileWriter.WriteLine(strLine)
@@ -3566,7 +3566,7 @@ ERROR1:
         out_data_buff(1) = g_intAddrsUSBA And &HFF
         out_record_length = 2
         out_load_offset = 0
-        out_record_type = 2
+        out_record_type = recTypes.REC_EXTD_SEG_ADDRS
         strLine = BuildOutstring()
 
         If (False = SendStrLine(strLine)) Then
@@ -3730,7 +3730,7 @@ ERROR1:
         out_data_buff(1) = g_intAddrsUSBA And &HFF
         out_record_length = 2
         out_load_offset = 0
-        out_record_type = 2
+        out_record_type = recTypes.REC_EXTD_SEG_ADDRS
         strLine = BuildOutstring()
 
         If (False = SendStrLine(strLine)) Then
