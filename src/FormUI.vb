@@ -197,7 +197,7 @@ Public Class FormUI
     Private g_intLineCounter As Integer ' lines serviced
     Private g_intStartAddrs As Integer  ' address of EEPROM to be backup/restored
     Private g_intBlockSize As Integer   ' size of EEPROM to be backup/restored
-    Private G_intRestoreCount As Integer    ' number of patterns or shapes to be restored
+    Private g_intRestoreSlot As Integer     ' slot of the pattern or shape to be restored, −1 for all
     Private g_intShape As Integer       ' current shape to be loaded
 
     'System.Drawing.Pen
@@ -511,11 +511,11 @@ Public Class FormUI
 
     ' ==== message part callbacks ====
 
-    Public Delegate Sub nudXdisplayCallback(ByVal g_intX As Integer)
-    Public Delegate Sub nudYdisplayCallback(ByVal g_intY As Integer)
+    Public Delegate Sub nudXdisplayCallback(ByVal intX As Integer)
+    Public Delegate Sub nudYdisplayCallback(ByVal intY As Integer)
     Public Delegate Sub nudStepDisplaycallback(ByVal intStep As Integer)
-    Public Delegate Sub lblXdisplayCallback(ByVal g_intX As Integer)
-    Public Delegate Sub lblYdisplayCallback(ByVal g_intY As Integer)
+    Public Delegate Sub lblXdisplayCallback(ByVal intX As Integer)
+    Public Delegate Sub lblYdisplayCallback(ByVal intY As Integer)
     Public Delegate Sub ComMessageCallback(ByVal msg As String)
     Public Delegate Sub ProgressCallback(ByVal value As Integer)
     Public Delegate Sub ClearInfoMessageCallback()
@@ -526,41 +526,41 @@ Public Class FormUI
     Public Delegate Sub ClearShapeNameCallback()
     Public Delegate Sub AppendShapeNameCallback(ByVal msg As String)
 
-    Private Sub lblXdisplay(ByVal g_intX As Integer)
+    Private Sub lblXdisplay(ByVal intX As Integer)
         ' These wrappers exist because the transfer threads call them. Invoke runs the update on
         ' the UI thread and blocks the caller until it is done.
         If Me.lblXmouse.InvokeRequired Then
-            Dim d As New nudXdisplayCallback(AddressOf lblXdisplay)
-            Me.Invoke(d, New Object() {g_intX})
+            Dim d As New lblXdisplayCallback(AddressOf lblXdisplay)
+            Me.Invoke(d, New Object() {intX})
         Else
-            lblXmouse.Text = g_intX.ToString
+            lblXmouse.Text = intX.ToString
         End If
     End Sub
 
-    Private Sub lblYdisplay(ByVal g_intY As Integer)
-        If Me.lblXmouse.InvokeRequired Then
-            Dim d As New nudXdisplayCallback(AddressOf lblYdisplay)
-            Me.Invoke(d, New Object() {g_intY})
+    Private Sub lblYdisplay(ByVal intY As Integer)
+        If Me.lblYmouse.InvokeRequired Then
+            Dim d As New lblYdisplayCallback(AddressOf lblYdisplay)
+            Me.Invoke(d, New Object() {intY})
         Else
-            lblYmouse.Text = g_intY.ToString
+            lblYmouse.Text = intY.ToString
         End If
     End Sub
 
-    Private Sub nudXdisplay(ByVal g_intX As Integer)
+    Private Sub nudXdisplay(ByVal intX As Integer)
         If Me.nudX.InvokeRequired Then
             Dim d As New nudXdisplayCallback(AddressOf nudXdisplay)
-            Me.Invoke(d, New Object() {g_intX})
+            Me.Invoke(d, New Object() {intX})
         Else
-            nudX.Value = Convert.ToDecimal(g_intX)
+            nudX.Value = Convert.ToDecimal(intX)
         End If
     End Sub
 
-    Private Sub nudYdisplay(ByVal g_intY As Integer)
+    Private Sub nudYdisplay(ByVal intY As Integer)
         If Me.nudY.InvokeRequired Then
             Dim d As New nudYdisplayCallback(AddressOf nudYdisplay)
-            Me.Invoke(d, New Object() {g_intY})
+            Me.Invoke(d, New Object() {intY})
         Else
-            nudY.Value = Convert.ToDecimal(g_intY)
+            nudY.Value = Convert.ToDecimal(intY)
         End If
     End Sub
 
@@ -1565,7 +1565,7 @@ ERROR1: ' check if COM port is connected while Program is running.
 
         ' −1 for "ALL", otherwise the 0-based pattern slot. For example, item "3" has index 3 and
         ' gives slot 2.
-        G_intRestoreCount = cbbRestorePattern.SelectedIndex - 1
+        g_intRestoreSlot = cbbRestorePattern.SelectedIndex - 1
 
         ClearInfoMessage()
         Progress(0)
@@ -1622,14 +1622,14 @@ ERROR1: ' check if COM port is connected while Program is running.
 
         ' Progress totals: all patterns (4096 + 8192) \ 16 = 768 records, one pattern (128 + 256)
         ' \ 16 = 24.
-        If G_intRestoreCount < 0 Then   ' restore all pattern names
+        If g_intRestoreSlot < 0 Then   ' restore all pattern names
             g_intLineCount = (c_intPatternsNameLength + c_intPatternsDataLength) \ 16
             g_intStartAddrs = c_intPatternsNameAddress
             g_intBlockSize = c_intPatternsNameLength
         Else    ' restore one pattern name
             g_intLineCount = (c_intPatternNameLength + c_intPatternDataLength) \ 16
             ' For slot 2 the name starts at &H9000 + 128 × 2 = &H9100.
-            g_intStartAddrs = c_intPatternsNameAddress + c_intPatternNameLength * G_intRestoreCount
+            g_intStartAddrs = c_intPatternsNameAddress + c_intPatternNameLength * g_intRestoreSlot
             g_intBlockSize = c_intPatternNameLength
         End If
 
@@ -1640,12 +1640,12 @@ ERROR1: ' check if COM port is connected while Program is running.
             Exit Sub
         End If
 
-        If G_intRestoreCount < 0 Then   ' restore all pattern data
+        If g_intRestoreSlot < 0 Then   ' restore all pattern data
             g_intStartAddrs = c_intPatternsDataAddress
             g_intBlockSize = c_intPatternsDataLength
         Else    ' restore one pattern's data
             ' For slot 2 the data starts at &H4000 + 256 × 2 = &H4200.
-            g_intStartAddrs = c_intPatternsDataAddress + c_intPatternDataLength * G_intRestoreCount
+            g_intStartAddrs = c_intPatternsDataAddress + c_intPatternDataLength * g_intRestoreSlot
             g_intBlockSize = c_intPatternDataLength
         End If
 
@@ -1662,7 +1662,7 @@ ERROR1: ' check if COM port is connected while Program is running.
             Exit Sub
         End If
 
-        If G_intRestoreCount < 0 Then
+        If g_intRestoreSlot < 0 Then
             InfoMessage("Patterns restore complete.")
         Else
             InfoMessage("Pattern restore complete.")
@@ -1694,7 +1694,7 @@ ERROR1: ' check if COM port is connected while Program is running.
             Exit Sub
         End If
 
-        G_intRestoreCount = cbbRestoreShape.SelectedIndex - 1
+        g_intRestoreSlot = cbbRestoreShape.SelectedIndex - 1
 
         ClearInfoMessage()
         Progress(0)
@@ -1752,13 +1752,13 @@ ERROR1: ' check if COM port is connected while Program is running.
 
         ' Progress totals: all shapes (4096 + 65536) \ 16 = 4352 records, one shape (128 + 2048) \
         ' 16 = 136.
-        If G_intRestoreCount < 0 Then   ' restore all shape names
+        If g_intRestoreSlot < 0 Then   ' restore all shape names
             g_intLineCount = (c_intShapesNameLength + c_intShapesDataLength) \ 16
             g_intStartAddrs = c_intShapesNameAddress
             g_intBlockSize = c_intShapesNameLength
         Else    ' restore one shape name
             g_intLineCount = (c_intShapeNameLength + c_intShapeDataLength) \ 16
-            g_intStartAddrs = c_intShapesNameAddress + c_intShapeNameLength * G_intRestoreCount
+            g_intStartAddrs = c_intShapesNameAddress + c_intShapeNameLength * g_intRestoreSlot
             g_intBlockSize = c_intShapeNameLength
         End If
 
@@ -1769,12 +1769,12 @@ ERROR1: ' check if COM port is connected while Program is running.
             Exit Sub
         End If
 
-        If G_intRestoreCount < 0 Then   ' restore all shape poins
+        If g_intRestoreSlot < 0 Then   ' restore all shape poins
             g_intStartAddrs = c_intShapesDataAddress
             g_intBlockSize = c_intShapesDataLength
         Else    ' restore one shape's points
             ' For slot 2 the data starts at &H10000 + 2048 × 2 = &H11000.
-            g_intStartAddrs = c_intShapesDataAddress + c_intShapeDataLength * G_intRestoreCount
+            g_intStartAddrs = c_intShapesDataAddress + c_intShapeDataLength * g_intRestoreSlot
             g_intBlockSize = c_intShapeDataLength
         End If
 
@@ -1807,7 +1807,7 @@ ERROR1: ' check if COM port is connected while Program is running.
             Exit Sub
         End If
 
-        If G_intRestoreCount < 0 Then
+        If g_intRestoreSlot < 0 Then
             InfoMessage("Shapes restore complete.")
         Else
             InfoMessage("Shape restore complete.")
@@ -2007,7 +2007,7 @@ ERROR1:
         ' PutEEPROMsignedWord16 refuses odd addresses, so intAddress must be even, as every slot
         ' base is.
         PutEEPROMsignedWord16(index + 0, g_intPointsMax)
-        PutEEPROMsignedWord16(index + 2, intVelecoityDwell())
+        PutEEPROMsignedWord16(index + 2, intVelocityDwell())
         ' zeroing the next set of 2 bytes means that Palm Pilot
         ' software has not been to the shape yet
         PutEEPROMsignedWord16(index + 4, 0)
@@ -2026,7 +2026,7 @@ ERROR1:
     ''' Returns 0 for Constant Velocity and 1 for Constant Dwell, the flag stored in word 1 of the
     ''' shape data. Ends the application if both buttons are set or both are clear.
     ''' </summary>
-    Private Function intVelecoityDwell() As Integer
+    Private Function intVelocityDwell() As Integer
 
         Dim index As Integer
 
@@ -2107,10 +2107,9 @@ ERROR1:
     End Function
 
     ''' <summary>
-    ''' Writes a block to g_fileWriter as data records without touching the port. The parameter
-    ''' g_intBlockSize hides the field of the same name.
+    ''' Writes a block to g_fileWriter as data records without touching the port.
     ''' </summary>
-    Public Function SaveEEPROM(ByVal intStartAddress As Integer, ByVal g_intBlockSize As Integer) As Boolean
+    Public Function SaveEEPROM(ByVal intStartAddress As Integer, ByVal intBlockSize As Integer) As Boolean
 
         ' saves a marked block of EEPROM groomed for backup/restore
 
@@ -2148,7 +2147,7 @@ ERROR1:
                 Return (False)
             End If
 
-        Loop While (intAddress < intStartAddress + g_intBlockSize)
+        Loop While (intAddress < intStartAddress + intBlockSize)
 
         Return (True)
 
@@ -2486,7 +2485,7 @@ ERROR1: ' okay, clean up
         Dim strLine As String
         Dim intLineCount As Integer
         Dim intVelocityDwellLineCount As Integer
-        Dim intVelecoityDwell As Integer
+        Dim intVelocityDwell As Integer
         Dim intSlash1Loc As Integer
         Dim intSlash2Loc As Integer
         Dim intSlash3Loc As Integer
@@ -2503,7 +2502,7 @@ ERROR1: ' okay, clean up
         nameIndex = 0
         intLineCount = 0
         intVelocityDwellLineCount = 0
-        intVelecoityDwell = 0
+        intVelocityDwell = 0
         strVelocityDwell = ""
 
         While 1
@@ -2600,9 +2599,9 @@ ERROR1: ' okay, clean up
 
                 ' Compared after Trim, so spaces inside the slashes are allowed.
                 If (strVelocityDwell = "ConstantVelocity") Then
-                    intVelecoityDwell = 0
+                    intVelocityDwell = 0
                 ElseIf (strVelocityDwell = "ConstantDwell") Then
-                    intVelecoityDwell = 1
+                    intVelocityDwell = 1
                 Else
                     strError = "Invalid Velocity/Dwell specifier."
                     GoTo ERROR1
@@ -2671,7 +2670,7 @@ ERROR1: ' okay, clean up
         'write # of points, dwell/velocity
         PutEEPROMsignedWord16(c_intShape0DataAddress + 0, index)
         ' 0 for velocity, 1 for dwell, and 0 if the file had no such line.
-        PutEEPROMsignedWord16(c_intShape0DataAddress + 2, intVelecoityDwell)
+        PutEEPROMsignedWord16(c_intShape0DataAddress + 2, intVelocityDwell)
         'writes 0 into last 4 words, such that trace is not
         'written at Palm Pilot unless a change has been made there.
         PutEEPROMsignedWord16(c_intShape0DataAddress + 4, 0)
@@ -3216,7 +3215,7 @@ ERROR1: ' clean up
     Private Sub SaveShapeToDiskToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles SaveShapeToDiskToolStripMenuItem.Click
 
         Dim strLine As String
-        Dim strExtension As Integer
+        Dim intExtension As Integer
         Dim index As Integer
 
         If ThreadsClear() = False Then
@@ -3244,9 +3243,9 @@ ERROR1: ' clean up
         End Try
 
         ' LastIndexOf finds ".csv" anywhere in the path, not only at the end.
-        strExtension = g_strFileName.LastIndexOf(".CSV", StringComparison.OrdinalIgnoreCase)
+        intExtension = g_strFileName.LastIndexOf(".CSV", StringComparison.OrdinalIgnoreCase)
 
-        If strExtension < 0 Then
+        If intExtension < 0 Then
             strLine = c_strMemTypeRecord
             Try
                 g_fileWriter.WriteLine(strLine)
@@ -3307,7 +3306,7 @@ ERROR1: ' clean up
             Try
                 ' The same three-part layout that LoadEEPROMfromNotHEXfile parses.
                 g_fileWriter.WriteLine(Chr(34) + txtbShapeName.Text + Chr(34))
-                If (intVelecoityDwell() = 0) Then
+                If (intVelocityDwell() = 0) Then
                     g_fileWriter.WriteLine("/ConstantVelocity/")
                 Else
                     g_fileWriter.WriteLine("/ConstantDwell/")
