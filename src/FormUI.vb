@@ -364,7 +364,6 @@ Public Class FormUI
         Dim Y1 As Integer
         Dim X2 As Integer
         Dim Y2 As Integer
-        Dim drawRect As Rectangle
 
         ' The smoothing mode determines whether lines are drawn
         ' without or with smoothing, which reduces jagged edges.
@@ -551,7 +550,7 @@ Public Class FormUI
             Dim d As New nudXdisplayCallback(AddressOf nudXdisplay)
             Me.Invoke(d, New Object() {intX})
         Else
-            nudX.Value = Convert.ToDecimal(intX)
+            nudX.Value = intX
         End If
     End Sub
 
@@ -560,7 +559,7 @@ Public Class FormUI
             Dim d As New nudYdisplayCallback(AddressOf nudYdisplay)
             Me.Invoke(d, New Object() {intY})
         Else
-            nudY.Value = Convert.ToDecimal(intY)
+            nudY.Value = intY
         End If
     End Sub
 
@@ -569,7 +568,7 @@ Public Class FormUI
             Dim d As New nudStepDisplaycallback(AddressOf nudStepDisplay)
             Me.Invoke(d, New Object() {intStep})
         Else
-            nudStep.Value = Convert.ToDecimal(intStep)
+            nudStep.Value = intStep
         End If
     End Sub
 
@@ -634,7 +633,7 @@ Public Class FormUI
             Dim d As New UpdateNudStepValueCallback(AddressOf UpdateNudStepValue)
             Me.Invoke(d, New Object() {intValue})
         Else
-            nudStep.Value = Convert.ToDecimal(intValue)
+            nudStep.Value = intValue
         End If
 
     End Sub
@@ -645,7 +644,7 @@ Public Class FormUI
             Dim d As New UpdateNudStepMaximumCallback(AddressOf UpdateNudStepMaximum)
             Me.Invoke(d, New Object() {intMaximum})
         Else
-            nudStep.Maximum = Convert.ToDecimal(intMaximum)
+            nudStep.Maximum = intMaximum
         End If
 
     End Sub
@@ -2526,17 +2525,17 @@ ERROR1: ' okay, clean up
             End If
 
             ' CHECK FOR NAME
-            quote1Loc = strLine.IndexOf(Chr(Asc("""")), 0)
+            quote1Loc = strLine.IndexOf(""""c, 0)
             ' A line with a quote is the name line, any other line with a slash is the
             ' velocity/dwell line, and all remaining lines must be points.
             If quote1Loc >= 0 Then
                 'QUOTE FOUND
-                quote2Loc = strLine.IndexOf(Chr(Asc("""")), quote1Loc + 1)
+                quote2Loc = strLine.IndexOf(""""c, quote1Loc + 1)
                 If quote2Loc < 0 Then
                     strError = "End quote not found."
                     GoTo ERROR1
                 End If
-                quote3Loc = strLine.IndexOf(Chr(Asc("""")), quote2Loc + 1)
+                quote3Loc = strLine.IndexOf(""""c, quote2Loc + 1)
                 If quote3Loc > 0 Then
                     strError = "Too many quotes found."
                     GoTo ERROR1
