@@ -3,10 +3,6 @@ Imports System.IO
 ''' <summary>The jobs that talk to the sweep controller, against its stand-in on a pty, and About.</summary>
 Public Class ControllerJobTests
 
-    Private Shared Function Info(ByVal form As FormUI) As String
-        Return CType(Member(form, "lblInfoMessage"), Control).Text
-    End Function
-
     Private Shared Sub Choose(ByVal form As FormUI, ByVal list As String, ByVal index As Integer)
         CType(Member(form, list), ToolStripComboBox).SelectedIndex = index
     End Sub
@@ -18,7 +14,7 @@ Public Class ControllerJobTests
     <Fact>
     Public Sub ConnectOpensTheChosenPort()
         Using sweep As New Sweep(), form As FormUI = sweep.Connect()
-            Assert.Equal(Sweep.Port & " ready.", CType(Member(form, "lblComMessage"), Control).Text)
+            Assert.Equal(Sweep.Port & " ready.", Text(form, "lblComMessage"))
         End Using
     End Sub
 
@@ -27,7 +23,7 @@ Public Class ControllerJobTests
         Using sweep As New Sweep(), form As FormUI = Triangle(sweep.Connect(), True)
             Choose(form, "cbbDownloadShape", 2)
             RunTransfer(form, "DownloadShapeToSweepOk", "DownloadShape")
-            Assert.Equal("Complete.", Info(form))
+            Assert.Equal("Complete.", Text(form, "lblInfoMessage"))
             Dim eeprom() As Byte = sweep.Controller.Eeprom
             Assert.Equal({&H54, &H72, &H69, &HFF}, Region(eeprom, &H8000 + 2 * 128, 4))
             Assert.Equal({0, 3, 0, 1, 0, 0, 0, 0, 0, 50, 0, 20, &HFF, &HE2, 0, 40, 0, 0, &HFF, &H9C},
@@ -42,14 +38,14 @@ Public Class ControllerJobTests
             Finally
                 Control.CheckForIllegalCrossThreadCalls = False
             End Try
-            Assert.Equal("Complete.", Info(form))
-            Assert.Equal("Tri", CType(Member(form, "txtbShapeName"), TextBox).Text)
+            Assert.Equal("Complete.", Text(form, "lblInfoMessage"))
+            Assert.Equal("Tri", Text(form, "txtbShapeName"))
             Assert.Equal("50,20 -30,40 0,-100", Points(form))
             Assert.True(CType(Member(form, "RBdwell"), RadioButton).Checked)
 
             Choose(form, "cbbUploadShape", 5)
             RunTransfer(form, "UploadShapeFromSweepOk", "UploadShape")
-            Assert.Equal("No points", Info(form))
+            Assert.Equal("No points", Text(form, "lblInfoMessage"))
             Assert.Equal(0, Member(form, "g_intPointStep"))
         End Using
     End Sub
@@ -78,12 +74,12 @@ Public Class ControllerJobTests
             Assert.Equal("50,20 -30,40 0,-100", Points(form))
             Dim worker As Threading.Thread = Member(form, "Backup")
             PumpUntil(Function() Not worker.IsAlive)
-            Assert.Equal("Full backup complete.", Info(form))
+            Assert.Equal("Full backup complete.", Text(form, "lblInfoMessage"))
 
             CType(Member(form, "btnClearShape"), Button).PerformClick()
             Choose(form, "cbbLoadShape", 4)
             Load(form, backup)
-            Assert.Equal("Tri", CType(Member(form, "txtbShapeName"), TextBox).Text)
+            Assert.Equal("Tri", Text(form, "txtbShapeName"))
             Assert.Equal("50,20 -30,40 0,-100", Points(form))
         End Using
 
@@ -104,7 +100,7 @@ Public Class ControllerJobTests
         Using sweep As New Sweep(), form As FormUI = sweep.Connect()
             Choose(form, list, index)
             ChooseFile(form, "ofdBackupFileName", backup, Sub() RunTransfer(form, item, thread))
-            Assert.EndsWith(message, Info(form))
+            Assert.EndsWith(message, Text(form, "lblInfoMessage"))
             Dim expected() As Byte = Enumerable.Repeat(CByte(&HFF), original.Length).ToArray()
             For i = 0 To regions.Length - 1 Step 2
                 Array.Copy(original, regions(i), expected, regions(i), regions(i + 1))
@@ -124,14 +120,14 @@ Public Class ControllerJobTests
         Using sweep As New Sweep(), form As FormUI = sweep.Connect()
             sweep.Controller.Flash(1)(7) = 7
             ChooseFile(form, "ofdDownloadFileName", update, Sub() RunTransfer(form, "UpdateSweepSoftware", "Downloader"))
-            Assert.Equal("Complete.", Info(form))
+            Assert.Equal("Complete.", Text(form, "lblInfoMessage"))
             Assert.Equal({&H8000100, &H8000101, &H8000102, &H8000103}, sweep.Controller.Flash(0).Keys)
             Assert.Equal({1, 2, 3, 4}, sweep.Controller.Flash(0).Values.Select(Function(b) CInt(b)))
             Assert.Equal({0, 1}, sweep.Controller.Flash(1).Keys)
             Assert.Equal({&HAA, &HBB}, sweep.Controller.Flash(1).Values.Select(Function(b) CInt(b)))
 
             ChooseFile(form, "ofdDownloadFileName", other, Sub() RunTransfer(form, "UpdateSweepSoftware", "Downloader"))
-            Assert.Equal("Aborted - Product headers not compatible.", Info(form))
+            Assert.Equal("Aborted - Product headers not compatible.", Text(form, "lblInfoMessage"))
         End Using
     End Sub
 

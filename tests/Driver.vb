@@ -38,6 +38,10 @@ Public Module Driver
         GetType(Control).GetMethod(onEvent, Flags, Nothing, New Type() {e.GetType()}, Nothing).Invoke(control, New Object() {e})
     End Sub
 
+    Public Function Text(ByVal form As FormUI, ByVal control As String) As String
+        Return CType(Member(form, control), Control).Text
+    End Function
+
     Public Function Points(ByVal form As FormUI) As String
         Dim xs() As Integer = Member(form, "g_intPointsX"), ys() As Integer = Member(form, "g_intPointsY")
         Return String.Join(" ", Enumerable.Range(0, Member(form, "g_intPointsMax")).Select(Function(i) xs(i) & "," & ys(i)))

@@ -4,10 +4,6 @@ Imports System.IO
 ''' <summary>The shape editor's jobs, each through FormUI as the program makes and shows it.</summary>
 Public Class EditorJobTests
 
-    Private Shared Function Text(ByVal form As FormUI, ByVal control As String) As String
-        Return CType(Member(form, control), Control).Text
-    End Function
-
     Private Shared Sub SetStep(ByVal form As FormUI, ByVal value As Integer)
         CType(Member(form, "nudStep"), NumericUpDown).Value = value
     End Sub
